@@ -57,6 +57,11 @@ namespace ReverseProxy
 
 					proxyRequest = createProxyRequest(originalRequest,backEndUrl,methodToUse(originalRequest,backEndResponse));
 
+					if (backEndResponse != null)
+					{
+						backEndResponse.Close();
+					}
+
 					if (originalRequest.UrlReferrer != null)
 					{
 						Uri backEndReferrerUrl = convertFrontEndToBackEndUrl(
@@ -234,7 +239,8 @@ namespace ReverseProxy
 				{
 					write("Sending opaque content back without modification");
 
-					if (backEndResponse.ContentEncoding.Length > 0)
+					// a MemoryStream holds content that getStream has already decompressed
+					if (backEndResponse.ContentEncoding.Length > 0 && !(backEndResponseStream is MemoryStream))
 					{
 						write("Content Encoding for response is [" + backEndResponse.ContentEncoding + "]");
 						frontEndResponse.AppendHeader("Content-Encoding", backEndResponse.ContentEncoding);
@@ -295,6 +301,7 @@ namespace ReverseProxy
 				write("Sending POST data");
 
 				Stream proxyRequestStream = request.GetRequestStream();
+				originalRequest.InputStream.Position = 0;
 				copyStream(originalRequest.InputStream, proxyRequestStream);
 				proxyRequestStream.Close();
 			}

@@ -39,7 +39,7 @@ Public Class ProxyHelper
 
   Private Function GetTargetUrl(ByVal originalUrl As String) As String
 
-    Return "http://www.google.com"
+    Return originalUrl
   End Function
 
   Private Function GetIdentity() As GenericPrincipal
