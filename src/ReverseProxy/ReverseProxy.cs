@@ -70,19 +70,22 @@ namespace ReverseProxy
 						proxyRequest.Referer = backEndReferrerUrl.AbsoluteUri;
 					}
 
-					foreach (string frontEndCookieName in originalRequest.Cookies)
+					if (isBackEndSiteUrl(backEndUrl))
 					{
-						HttpCookie frontEndCookie = originalRequest.Cookies[frontEndCookieName];
-						Cookie backEndCookie = new Cookie(
-							frontEndCookie.Name, frontEndCookie.Value);
-						if (frontEndCookie.Domain == null)
+						foreach (string frontEndCookieName in originalRequest.Cookies)
 						{
-							backEndCookie.Domain = backEndUrl.Host;
+							HttpCookie frontEndCookie = originalRequest.Cookies[frontEndCookieName];
+							Cookie backEndCookie = new Cookie(
+								frontEndCookie.Name, frontEndCookie.Value);
+							if (frontEndCookie.Domain == null)
+							{
+								backEndCookie.Domain = backEndUrl.Host;
+							}
+							backEndCookie.Expires = frontEndCookie.Expires;
+							backEndCookie.Path = frontEndCookie.Path;
+							backEndCookie.Secure = frontEndCookie.Secure;
+							proxyRequest.CookieContainer.Add(backEndCookie);
 						}
-						backEndCookie.Expires = frontEndCookie.Expires;
-						backEndCookie.Path = frontEndCookie.Path;
-						backEndCookie.Secure = frontEndCookie.Secure;
-						proxyRequest.CookieContainer.Add(backEndCookie);
 					}
 		
 					write("Sending request to backend and getting response");
@@ -100,7 +103,7 @@ namespace ReverseProxy
 
 						if (backEndRedirectLocation.IndexOf("://") == -1)
 						{
-							backEndRedirectLocation = backEndUrl.GetLeftPart(UriPartial.Authority) + backEndRedirectLocation;
+							backEndRedirectLocation = new Uri(backEndUrl, backEndRedirectLocation).AbsoluteUri;
 						}
 						backEndUrl = new Uri(backEndRedirectLocation);
 
@@ -127,6 +130,7 @@ namespace ReverseProxy
 					if (backEndErrorResponse.StatusCode == HttpStatusCode.Unauthorized)
 					{
 						string realm = parseRealm(backEndErrorResponse.GetResponseHeader("WWW-AUTHENTICATE"));
+						backEndErrorResponse.Close();
 						warn("Unauthorized...redirecting to logon page");
 						originalResponse.Redirect(originalRequest.ApplicationPath
 							+ "/logon.aspx?Realm=" + context.Server.UrlEncode(realm)
@@ -208,7 +212,7 @@ namespace ReverseProxy
 				if (((WebResponse) backEndResponse).ContentType.ToLower().IndexOf("html") >= 0 
 					|| ((WebResponse) backEndResponse).ContentType.ToLower().IndexOf("javascript") >= 0)
 				{
-					StreamReader backEndResponseReader = new StreamReader(backEndResponseStream, Encoding.Default);
+					StreamReader backEndResponseReader = new StreamReader(backEndResponseStream, encodingFor(backEndResponse.CharacterSet));
 
 					string backEndContent = backEndResponseReader.ReadToEnd();
 
@@ -224,7 +228,7 @@ namespace ReverseProxy
 
 						write("********* End of Converted Frontend Response *********");
 
-						frontEndResponse.ContentEncoding = encodingFor(backEndResponse.ContentEncoding);
+						frontEndResponse.ContentEncoding = encodingFor(backEndResponse.CharacterSet);
 
 						write("Content Encoding for response is [" + frontEndResponse.ContentEncoding + "]");
 

@@ -22,6 +22,7 @@ namespace ReverseProxy.Tests
 		public BackEnd()
 		{
 			listener.Prefixes.Add("http://127.0.0.1:8081/");
+			listener.Prefixes.Add("http://127.0.0.1:8083/"); // another host
 			listener.Start();
 			Task.Run(async () =>
 			{
@@ -146,6 +147,20 @@ namespace ReverseProxy.Tests
 
 			Assert.Contains("front=1", cookie);
 			Assert.Contains(response.Headers.GetValues("Set-Cookie"), c => c.StartsWith("back=2"));
+
+			// but not to another host that the back-end redirects to
+			backEnd.Handle = (context, body) =>
+			{
+				cookie = context.Request.Headers["Cookie"];
+				if (context.Request.Url.Port == 8081) context.Response.Redirect("http://127.0.0.1:8083/away");
+			};
+			request = new HttpRequestMessage(HttpMethod.Get, Proxy + "/cookies");
+			request.Headers.Add("Cookie", "front=1");
+
+			await client.SendAsync(request);
+
+			Assert.Equal("GET /away ", backEnd.Seen.Last());
+			Assert.Null(cookie);
 		}
 
 		[Fact]
