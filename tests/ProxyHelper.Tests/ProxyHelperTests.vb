@@ -94,5 +94,11 @@ Public Class ProxyHelperTests
     Assert.Equal("name=ann&age=7", realSite.Bodies(0))
     Assert.Equal("saved", Await response.Content.ReadAsStringAsync())
     Assert.Equal("yes", response.Headers.GetValues("X-Real-Site").Single())
+
+    'a body that is not text, such as a file, goes on as it is
+    response = Await client.PostAsync(Helper + "?origUrl=" + Uri.EscapeDataString("http://127.0.0.1:8082/save.aspx"),
+      New ByteArrayContent(New Byte() {0, 233, 255}))
+
+    Assert.Equal("saved", Await response.Content.ReadAsStringAsync())
   End Function
 End Class

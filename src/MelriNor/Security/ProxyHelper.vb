@@ -22,7 +22,7 @@ Public Class ProxyHelper
   End Sub
 
   Sub Init(ByVal context As HttpApplication) Implements IHttpModule.Init
-    AddHandler context.BeginRequest, AddressOf Me.Proxy_BeginRequest
+    AddHandler context.PostAuthenticateRequest, AddressOf Me.Proxy_BeginRequest
   End Sub
 
   Private Sub Proxy_BeginRequest(ByVal source As Object, ByVal e As EventArgs)
@@ -178,7 +178,7 @@ Public Class ProxyHelper
       ''into the request that is going to the back-end server
       responseStreamReader = New StreamReader(context.Request.InputStream)
       requestStreamWriter = New StreamWriter(requestObj.GetRequestStream())
-      requestStreamWriter.Write(responseStreamReader.ReadToEnd())
+      responseStreamReader.BaseStream.CopyTo(requestStreamWriter.BaseStream)
 
       requestStreamWriter.Close()
       responseStreamReader.Close()
