@@ -186,9 +186,9 @@ namespace ReverseProxy
 				// get the response stream, de-compressing it if necessary
 				Stream backEndResponseStream = getStream(backEndResponse);
 			
-				write("Content Type of response is [" + ((WebResponse) backEndResponse).ContentType + "]");
+				write("Content Type of response is [" + backEndResponse.ContentType + "]");
 
-				frontEndResponse.ContentType = ((WebResponse) backEndResponse).ContentType;
+				frontEndResponse.ContentType = backEndResponse.ContentType;
 			
 				foreach (Cookie backEndCookie in backEndResponse.Cookies)
 				{
@@ -209,8 +209,8 @@ namespace ReverseProxy
 				}
 
 				// if we have a html page or a JavaScript file we need to do a search & replace first!
-				if (((WebResponse) backEndResponse).ContentType.ToLower().IndexOf("html") >= 0 
-					|| ((WebResponse) backEndResponse).ContentType.ToLower().IndexOf("javascript") >= 0)
+				if (backEndResponse.ContentType.ToLower().IndexOf("html") >= 0 
+					|| backEndResponse.ContentType.ToLower().IndexOf("javascript") >= 0)
 				{
 					StreamReader backEndResponseReader = new StreamReader(backEndResponseStream, encodingFor(backEndResponse.CharacterSet));
 
@@ -271,7 +271,7 @@ namespace ReverseProxy
 
 			int bytesRead = 0;
 
-			while ((bytesRead = input.Read(buffer, 0, 1024)) > 0)
+			while ((bytesRead = input.Read(buffer, 0, buffer.Length)) > 0)
 			{
 				output.Write(buffer, 0, bytesRead);
 			}
