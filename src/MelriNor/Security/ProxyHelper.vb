@@ -22,12 +22,11 @@ Public Class ProxyHelper
   End Sub
 
   Sub Init(ByVal context As HttpApplication) Implements IHttpModule.Init
-    AddHandler context.PostAuthenticateRequest, AddressOf Me.Proxy_BeginRequest
+    AddHandler context.PostAuthenticateRequest, AddressOf Me.Proxy_PostAuthenticateRequest
   End Sub
 
-  Private Sub Proxy_BeginRequest(ByVal source As Object, ByVal e As EventArgs)
+  Private Sub Proxy_PostAuthenticateRequest(ByVal source As Object, ByVal e As EventArgs)
     Dim application As HttpApplication = CType(source, HttpApplication)
-    Dim context As HttpContext = application.Context
 
     ProxyRequest(application)
     application.CompleteRequest()
@@ -64,9 +63,9 @@ Public Class ProxyHelper
 
     Dim inStream As StreamReader
     Dim html As String
-    Dim cookieCounter As Integer
+    Dim headerCounter As Integer
 
-    Dim responseStreamReader As StreamReader
+    Dim requestStreamReader As StreamReader
 
     Dim requestStreamWriter As StreamWriter
     Dim responseObj2 As HttpWebResponse
@@ -75,7 +74,7 @@ Public Class ProxyHelper
     Dim inStream2 As StreamReader
     Dim html2 As String
 
-    Dim cookieCounter2 As Integer
+    Dim headerCounter2 As Integer
 
     Dim requestType As String
 
@@ -148,9 +147,9 @@ Public Class ProxyHelper
         context.Response.ClearHeaders()
         ''then copy the headers sent from the back-end server into the response
         ''that is going back to the client
-        For cookieCounter = 0 To responseObj.Headers.Count - 1
+        For headerCounter = 0 To responseObj.Headers.Count - 1
 
-          context.Response.AddHeader(responseObj.Headers.Keys(cookieCounter), responseObj.Headers(cookieCounter))
+          context.Response.AddHeader(responseObj.Headers.Keys(headerCounter), responseObj.Headers(headerCounter))
         Next
 
         inStream = New StreamReader(responseStream)
@@ -176,12 +175,12 @@ Public Class ProxyHelper
 
       ''copy the posted variables from the client and
       ''into the request that is going to the back-end server
-      responseStreamReader = New StreamReader(context.Request.InputStream)
+      requestStreamReader = New StreamReader(context.Request.InputStream)
       requestStreamWriter = New StreamWriter(requestObj.GetRequestStream())
-      responseStreamReader.BaseStream.CopyTo(requestStreamWriter.BaseStream)
+      requestStreamReader.BaseStream.CopyTo(requestStreamWriter.BaseStream)
 
       requestStreamWriter.Close()
-      responseStreamReader.Close()
+      requestStreamReader.Close()
 
 
       ''get the response from the back-end server
@@ -189,9 +188,9 @@ Public Class ProxyHelper
       responseStream2 = responseObj2.GetResponseStream()
 
       context.Response.ClearHeaders()
-      For cookieCounter2 = 0 To responseObj2.Headers.Count - 1
+      For headerCounter2 = 0 To responseObj2.Headers.Count - 1
 
-        context.Response.AddHeader(responseObj2.Headers.Keys(cookieCounter2), responseObj2.Headers(cookieCounter2))
+        context.Response.AddHeader(responseObj2.Headers.Keys(headerCounter2), responseObj2.Headers(headerCounter2))
       Next
 
       inStream2 = New StreamReader(responseStream2)
